@@ -135,15 +135,16 @@ Public Class Server
             Next
             Done(w, doneToken, &H10, names.Count)
         ElseIf DropSql.IsMatch(sql) AndAlso dbname IsNot Nothing Then
+            Dim usesIt As Func(Of Session, Boolean) = Function(o) String.Equals(o.Database, dbname, StringComparison.OrdinalIgnoreCase)
             SyncLock Sessions
-                For Each other In Sessions.Values.Where(Function(o) o IsNot s AndAlso String.Equals(o.Database, dbname, StringComparison.OrdinalIgnoreCase)).ToList()
+                For Each other In Sessions.Values.Where(Function(o) o IsNot s AndAlso usesIt(o)).ToList()
                     Sessions.Remove(other.Spid)
                     other.Client.Close()
                 Next
                 s.Database = "master"
                 If Not Databases.Contains(dbname) Then
                     Fail(w, doneToken, 3701, "Cannot drop the database '" & dbname & "', because it does not exist or you do not have permission.")
-                ElseIf Sessions.Values.Any(Function(o) String.Equals(o.Database, dbname, StringComparison.OrdinalIgnoreCase)) Then
+                ElseIf Sessions.Values.Any(usesIt) Then
                     Fail(w, doneToken, 3702, "Cannot drop database """ & dbname & """ because it is currently in use.")
                 Else
                     Databases.Remove(dbname)
@@ -192,7 +193,8 @@ Public Class Server
             Dim header = ReadExactly(stream, 8)
             type = header(0)
             last = (header(1) And 1) = 1
-            message.Write(ReadExactly(stream, header(2) * 256 + header(3) - 8), 0, header(2) * 256 + header(3) - 8)
+            Dim length = header(2) * 256 + header(3) - 8
+            message.Write(ReadExactly(stream, length), 0, length)
         Loop Until last
         Return message.ToArray()
     End Function
