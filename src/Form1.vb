@@ -33,7 +33,7 @@ Public Class Form1
         End If
         ' Data Source is built as server\instance: the first line of server.txt is the server, the
         ' second the instance, defaulting to "." and "fruitbox".
-        Me.Connection = New SqlClient.SqlConnection("Data Source=" & serverName & "\" & DatabaseName & ";Initial Catalog=master;Persist Security Info=True;User ID=sa;Password=YOUR_PASSWORD")
+        Me.Connection = New SqlClient.SqlConnection("Data Source=" & serverName & "\" & DatabaseName & ";Initial Catalog=master;Persist Security Info=True;User ID=" & My.Settings.UserID & ";Password=" & My.Settings.Password)
         Connection.Open()
 
         ' Lists only databases whose names begin with fruitbox.

@@ -43,6 +43,23 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        ' The SQL Server login; its values stand in App.config only, not in the program.
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
+        Public ReadOnly Property UserID() As String
+            Get
+                Return CType(Me("UserID"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
+        Public ReadOnly Property Password() As String
+            Get
+                Return CType(Me("Password"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
