@@ -21,19 +21,19 @@ Public Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim serverName As String = String.Empty
-        Dim DatabaseName = String.Empty
+        Dim instanceName = String.Empty
         If Not System.IO.File.Exists(Startup_Path & "\server.txt") Then
             serverName = "."
-            DatabaseName = "fruitbox"
+            instanceName = "fruitbox"
         Else
             Dim SourceLines() As String = System.IO.File.ReadAllLines(Startup_Path & "\server.txt")
             If SourceLines.Length > 0 Then serverName = SourceLines(0)
-            If SourceLines.Length > 1 Then DatabaseName = SourceLines(1) Else DatabaseName = "fruitbox"
+            If SourceLines.Length > 1 Then instanceName = SourceLines(1) Else instanceName = "fruitbox"
 
         End If
         ' Data Source is built as server\instance: the first line of server.txt is the server, the
         ' second the instance, defaulting to "." and "fruitbox".
-        Me.Connection = New SqlClient.SqlConnection("Data Source=" & serverName & "\" & DatabaseName & ";Initial Catalog=master;Persist Security Info=True;User ID=" & My.Settings.UserID & ";Password=" & My.Settings.Password)
+        Me.Connection = New SqlClient.SqlConnection("Data Source=" & serverName & "\" & instanceName & ";Initial Catalog=master;Persist Security Info=True;User ID=" & My.Settings.UserID & ";Password=" & My.Settings.Password)
         Connection.Open()
 
         ' Lists only databases whose names begin with fruitbox.
