@@ -48,7 +48,7 @@ Public Class Form1
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         If txt_database.SelectedItem IsNot Nothing Then
             If MsgBox(" میباشید؟ " & txt_database.SelectedItem & " آیا مایل به حذف بانک اطلاعاتی ", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                Dim cmd As New Sqlcommand
+                Dim cmd As New SqlCommand
 
                 cmd.Connection = Me.Connection
                 cmd.Parameters.AddWithValue("@dbname", txt_database.SelectedItem.ToString)
